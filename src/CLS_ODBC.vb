@@ -121,7 +121,8 @@ Public Class CLS_ODBC
     End Function
 
     ''' <summary>
-    ''' Slot 0 holds the full version string, and slots 1 to 5 hold its dot-separated parts.
+    ''' Slot 0 holds the full version string, and slots 1 to 5 hold its dot-separated parts. Slots
+    ''' past the last part stay Nothing.
     ''' </summary>
     Public Function GET_VERSION() As String()
 
@@ -147,6 +148,7 @@ Public Class CLS_ODBC
             W_SPACECNT_b = InStr(W_SPACECNT_b + 1, W_RET_ARRAY(0), ".")
             If W_SPACECNT_b = 0 Then
                 W_RET_ARRAY(ii) = W_RET_ARRAY(0).Substring(W_SPACECNT, W_RET_ARRAY(0).Length - (W_SPACECNT))
+                Exit For
             Else
                 W_RET_ARRAY(ii) = W_RET_ARRAY(0).Substring(W_SPACECNT, W_SPACECNT_b - W_SPACECNT - 1)
             End If
@@ -644,7 +646,7 @@ Public Class CLS_ODBC
             ElseIf W_TYPE(W_COL_NO) = 2 Then
                 ' Read as Double, so numbers with more significant digits than a Double holds
                 ' (about 15 to 17) come back rounded.
-                W_VALUE(W_COL_NO) = M_READER.GetDouble(W_COL_NO).ToString
+                W_VALUE(W_COL_NO) = CDbl(M_READER.GetValue(W_COL_NO)).ToString
             ElseIf W_TYPE(W_COL_NO) = 3 Then
                 ' Parts are not zero-padded, so a minute of 7 is written "7", not "07". Codes 4 to
                 ' 6 use ToString and follow the current culture.
