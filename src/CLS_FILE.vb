@@ -11,6 +11,8 @@ Namespace Global.CLS_FILE
         '   機能概要  :ログファイルへ１行ずつ出力する。
         '**********************************************************************************
 
+        Private ReadOnly M_LOCK As New Object
+
         Public Sub WriteApLog(ByVal W_MESSAGE As String, Optional ByVal W_LOG_DIR As String = Nothing, _
                               Optional ByVal logName As String = Nothing)
 
@@ -31,10 +33,12 @@ Namespace Global.CLS_FILE
             End If
             IO.Directory.CreateDirectory(W_LOG_DIR)
             ' Line breaks in the message, such as those of a stack trace, are folded so that a
-            ' call stays one line.
-            IO.File.AppendAllText(IO.Path.Combine(W_LOG_DIR, logName), _
-                                  Format(Now, "yyyy/MM/dd HH:mm:ss.fff") & " " & _
-                                  Replace(Replace(W_MESSAGE, vbCr, ""), vbLf, " ") & vbLf)
+            ' call stays one line. Instances on other threads wait for the file in turn.
+            SyncLock M_LOCK
+                IO.File.AppendAllText(IO.Path.Combine(W_LOG_DIR, logName), _
+                                      Format(Now, "yyyy/MM/dd HH:mm:ss.fff") & " " & _
+                                      Replace(Replace(W_MESSAGE, vbCr, ""), vbLf, " ") & vbLf)
+            End SyncLock
 
         End Sub
 

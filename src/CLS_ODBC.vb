@@ -175,6 +175,7 @@ Public Class CLS_ODBC
         Dim M_READER As OdbcDataReader = Nothing
 
         dbCMD.Connection = G_CONN
+        dbCMD.Transaction = G_TRAN
 
         Try
 
@@ -275,6 +276,7 @@ Public Class CLS_ODBC
     Public Function GET_DATA_ADAPTER(ByVal W_SQL As String, Optional ByVal W_TIMEOUT_VALUE As Int32 = 0) As Boolean
 
         Dim ORACMD As New OdbcCommand(W_SQL, G_CONN)
+        ORACMD.Transaction = G_TRAN
 
         M_ADAPTER = Nothing
 
@@ -404,6 +406,7 @@ Public Class CLS_ODBC
         '   備考      :“，”で区切りの場合、パフォーマンス低下
         '**************************************************
 
+        If Not M_READER Is Nothing Then M_READER.Close()
         M_READER = Nothing
         Dim ORACMD As OdbcCommand
 
@@ -413,6 +416,7 @@ Public Class CLS_ODBC
             'SQL設定
             '*************
             ORACMD = New OdbcCommand(W_SQL, G_CONN)
+            ORACMD.Transaction = G_TRAN
             If W_TIMEOUT_VALUE > 0 Then
                 ORACMD.CommandTimeout = W_TIMEOUT_VALUE
             End If
@@ -424,12 +428,11 @@ Public Class CLS_ODBC
                 If ORACMD.Parameters.Count = 0 Then
                     For ii As Int32 = 0 To M_PARAMETERS.Length - 1
                         Try
-                            ' When one parameter fails to add, the rest are skipped and the
-                            ' statement still runs.
+                            ' When one parameter fails to add, the statement does not run.
                             ORACMD.Parameters.Add(M_PARAMETERS(ii))
                         Catch e As Exception
                             WriteErrLog(e)
-                            Exit For
+                            Throw
                         End Try
                     Next
                 End If
@@ -748,6 +751,7 @@ Public Class CLS_ODBC
             ORACMD.Connection = G_CONN
             ORACMD.CommandText = W_SQL
             ORACMD.CommandType = CommandType.StoredProcedure
+            ORACMD.Transaction = G_TRAN
 
             If Not M_PARAMETERS Is Nothing Then
                 For ii = 0 To M_PARAMETERS.Length - 1
@@ -755,7 +759,7 @@ Public Class CLS_ODBC
                         ORACMD.Parameters.Add(M_PARAMETERS(ii))
                     Catch e As Exception
                         WriteErrLog(e)
-                        Exit For
+                        Throw
                     End Try
                 Next
             End If
@@ -820,7 +824,7 @@ Public Class CLS_ODBC
             ElseIf W_BIND(ii).GET_TYPE = 3 Then
                 w_type(ii) = DbType.Date
             ElseIf W_BIND(ii).GET_TYPE = 4 Then
-                w_type(ii) = DbType.DateTime2
+                w_type(ii) = DbType.DateTime
             ElseIf W_BIND(ii).GET_TYPE = 13 Then
             ElseIf W_BIND(ii).GET_TYPE = 7 Then
                 w_type(ii) = DbType.Binary
@@ -840,7 +844,7 @@ Public Class CLS_ODBC
         ReDim M_PARAMETERS(W_BIND.Length - 1)
 
         For ii As Int32 = 0 To W_BIND.Length - 1
-            M_PARAMETERS(ii) = New OdbcParameter(W_BIND(ii).GET_NAME, w_type(ii))
+            M_PARAMETERS(ii) = New OdbcParameter With {.ParameterName = W_BIND(ii).GET_NAME, .DbType = w_type(ii)}
             ' Any other direction keeps OdbcParameter's default, Input, but is given no value.
             If W_BIND(ii).GET_INOUT = ParameterDirection.Input Then
                 M_PARAMETERS(ii).Direction = ParameterDirection.Input
@@ -953,7 +957,7 @@ Public Class CLS_ODBC
         Try
             G_TRAN = G_CONN.BeginTransaction
             Return True
-        Catch e As System.InvalidOperationException
+        Catch e As System.InvalidOperationException When G_CONN.State = ConnectionState.Open
             ' A second transaction on the same connection raises InvalidOperationException. Any
             ' uncommitted work is then rolled back, not committed, before a new transaction
             ' starts.

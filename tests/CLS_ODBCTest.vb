@@ -117,6 +117,7 @@ Public Class CLS_ODBCTest
     Public Sub J5_GET_COMPETENCE()
         Dim dba As New CLS_ODBC
         Assert.True(dba.DB_CONNECT("clsdba", "dbapass", MARIADB, , , False))
+        Assert.True(dba.SET_BEGINTRAN())
         Assert.True(dba.GET_COMPETENCE())
         Assert.False(Connect().GET_COMPETENCE())
     End Sub
@@ -138,6 +139,7 @@ Public Class CLS_ODBCTest
     Public Sub J7_FETCH_TO_DATASET()
         Dim db = Connect()
         NewTable(db, "j7", "id INTEGER")
+        Assert.True(db.SET_BEGINTRAN())
         Exec(db, "INSERT INTO j7 VALUES (1), (2), (3), (4), (5)")
         Assert.True(db.GET_DATA_ADAPTER("SELECT id FROM j7 ORDER BY id"))
         Dim ds As New DataSet, rowCnt As Int32 = 0, selectFlg As Boolean = True, readCnt As Int32
@@ -219,14 +221,22 @@ Public Class CLS_ODBCTest
     <Fact>
     Public Sub J12_EXEC_PROCEDURE()
         Dim db = Connect("CLSODBC_PG")
-        Exec(db, "CREATE OR REPLACE FUNCTION j12(a integer, OUT b integer, INOUT c varchar) AS " & _
-                 "$$ BEGIN b := a * 2; c := c || '!'; END $$ LANGUAGE plpgsql")
-        Dim inOut = Bind("c", 1, "hey", ParameterDirection.InputOutput)
+        Exec(db, "DROP FUNCTION IF EXISTS j12")
+        Exec(db, "CREATE FUNCTION j12(a bigint, OUT b bigint, INOUT c varchar, OUT d varchar) AS " & _
+                 "$$ BEGIN b := a * 2; d := c; c := c || '!'; END $$ LANGUAGE plpgsql")
+        Dim inOut = Bind("c", 1, "hey", ParameterDirection.InputOutput), out = Bind("d", 1, Nothing, ParameterDirection.Output)
         inOut.GET_SIZE = 20
-        Assert.True(db.SET_BIND_VARIABLE({Bind("a", 2, 21), Bind("b", 2, Nothing, ParameterDirection.Output), inOut}))
-        Dim outs(2) As String
-        Assert.True(db.EXEC_PROCEDURE("{call j12(?,?,?)}", outs))
-        Assert.Equal({"21", "42", "hey!"}, outs)
+        out.GET_SIZE = 20
+        Dim binds = {Bind("a", 2, 21), Bind("b", 2, Nothing, ParameterDirection.Output), inOut, out}
+        Assert.True(db.SET_BIND_VARIABLE(binds))
+        Dim outs(3) As String
+        Assert.True(db.EXEC_PROCEDURE("{call j12(?,?,?,?)}", outs))
+        Assert.Equal({"21", "42", "hey!", "hey"}, outs)
+        ' Inside a transaction.
+        Assert.True(db.SET_BEGINTRAN())
+        Assert.True(db.SET_BIND_VARIABLE(binds))
+        Assert.True(db.EXEC_PROCEDURE("{call j12(?,?,?,?)}", outs))
+        Assert.True(db.EXEC_COMMIT())
     End Sub
 
     <Fact>
@@ -235,6 +245,7 @@ Public Class CLS_ODBCTest
         NewTable(db, "j13", "id INTEGER")
         Assert.True(db.SET_BEGINTRAN())
         Exec(db, "INSERT INTO j13 VALUES (1)")
+        Assert.True(db.SET_ODBCDATAREADER("SELECT id FROM j13", , False))
         Assert.True(db.EXEC_COMMIT())
         Assert.True(db.SET_BEGINTRAN())
         Exec(db, "INSERT INTO j13 VALUES (2)")
@@ -254,9 +265,11 @@ Public Class CLS_ODBCTest
         Dim db = Connect()
         db.EXEC_NONQUERY("SELECT 1", 0, , False, , log)
         db.EXEC_NONQUERY("SELECT FROM", 0, , False, , log)
+        ' Instances on other threads log to the same file at once.
+        Threading.Tasks.Parallel.For(0, 50, Sub(i) Connect().EXEC_NONQUERY("SELECT 1", 0, , False, , log))
         ' Start and end of the first call; start and the error, with its stack trace, of the second.
         Dim lines = IO.File.ReadAllLines(LogPath(log))
-        Assert.Equal(4, lines.Length)
+        Assert.Equal(104, lines.Length)
         Assert.All(lines, Sub(l) Assert.Matches("^\d{4}/\d\d/\d\d \d\d:\d\d:\d\d\.\d{3} ", l))
         Assert.Contains("SQL実行開始", lines(2))
         Assert.Contains("at CLS_ODBC.CLS_ODBC.EXEC_NONQUERY", lines(3))
