@@ -134,8 +134,8 @@ Public Class CLS_ODBC
         '   引数      :なし
         '**************************************************
 
-        Dim W_SPACECNT As Int16 = 0
-        Dim W_SPACECNT_b As Int16 = 0
+        Dim W_START_POS As Int16 = 0
+        Dim W_DOT_POS As Int16 = 0
         Dim W_RET_ARRAY(5) As String
         Dim ii As Int16
 
@@ -145,14 +145,14 @@ Public Class CLS_ODBC
         For ii = 1 To 5
             ' InStr is 1-based and Substring is 0-based, so a dot's position is also the start of
             ' the next part. "11.2.0.4.0" gives 11, 2, 0, 4 and 0 in slots 1 to 5.
-            W_SPACECNT_b = InStr(W_SPACECNT_b + 1, W_RET_ARRAY(0), ".")
-            If W_SPACECNT_b = 0 Then
-                W_RET_ARRAY(ii) = W_RET_ARRAY(0).Substring(W_SPACECNT, W_RET_ARRAY(0).Length - (W_SPACECNT))
+            W_DOT_POS = InStr(W_DOT_POS + 1, W_RET_ARRAY(0), ".")
+            If W_DOT_POS = 0 Then
+                W_RET_ARRAY(ii) = W_RET_ARRAY(0).Substring(W_START_POS, W_RET_ARRAY(0).Length - W_START_POS)
                 Exit For
             Else
-                W_RET_ARRAY(ii) = W_RET_ARRAY(0).Substring(W_SPACECNT, W_SPACECNT_b - W_SPACECNT - 1)
+                W_RET_ARRAY(ii) = W_RET_ARRAY(0).Substring(W_START_POS, W_DOT_POS - W_START_POS - 1)
             End If
-            W_SPACECNT = W_SPACECNT_b
+            W_START_POS = W_DOT_POS
         Next
 
         Return W_RET_ARRAY
@@ -170,9 +170,7 @@ Public Class CLS_ODBC
         '   引数      :なし
         '**************************************************
         Dim dbCMD As New OdbcCommand
-        ' This local reader hides the M_READER field, so a reader opened by SET_ODBCDATAREADER
-        ' stays untouched by this check.
-        Dim M_READER As OdbcDataReader = Nothing
+        Dim W_READER As OdbcDataReader = Nothing
 
         dbCMD.Connection = G_CONN
         dbCMD.Transaction = G_TRAN
@@ -184,20 +182,20 @@ Public Class CLS_ODBC
             '*************
             dbCMD.CommandText = _
                 "SELECT 0 FROM V$INSTANCE WHERE ROWNUM = 1"
-            M_READER = dbCMD.ExecuteReader
+            W_READER = dbCMD.ExecuteReader
 
             ' The row itself is ignored. Only whether the query can run matters.
-            M_READER.Read()
+            W_READER.Read()
 
-            M_READER.Close()
+            W_READER.Close()
 
             dbCMD.CommandText = _
                 "SELECT 0 FROM DBA_TABLES WHERE ROWNUM = 1"
-            M_READER = dbCMD.ExecuteReader
+            W_READER = dbCMD.ExecuteReader
 
-            M_READER.Read()
+            W_READER.Read()
 
-            M_READER.Close()
+            W_READER.Close()
 
             Return True
 
