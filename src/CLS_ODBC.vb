@@ -140,7 +140,7 @@ Public Class CLS_ODBC
         Dim ii As Int16
 
         'フルバージョン
-        W_RET_ARRAY(0) = G_CONN.ServerVersion.ToString
+        W_RET_ARRAY(0) = G_CONN.ServerVersion
 
         For ii = 1 To 5
             ' InStr is 1-based and Substring is 0-based, so a dot's position is also the start of
@@ -238,7 +238,7 @@ Public Class CLS_ODBC
         '***************
         'コネクション文字列返却
         '***************
-        Return G_CONN.DataSource.ToString
+        Return G_CONN.DataSource
 
     End Function
 
@@ -476,7 +476,6 @@ Public Class CLS_ODBC
 
         Try
             W_COLUMN_COUNT = M_READER.FieldCount
-            Dim W_VALUE(W_COLUMN_COUNT - 1) As String
 
             ' A row count of 0 is what makes FETCH_TO_DATATABLE read the first row and classify
             ' the columns.
@@ -526,7 +525,6 @@ Public Class CLS_ODBC
         Try
 
             W_COLUMN_COUNT = M_READER.FieldCount
-            Dim W_ROW(W_COLUMN_COUNT - 1) As String
 
             ' Only the first call reads the first row and classifies the columns. Later calls go
             ' on from the row the previous call left the reader on.
@@ -544,8 +542,7 @@ Public Class CLS_ODBC
 
                 '最小件数取得
                 If M_ROW_COUNT >= W_MIN_DISP_CNT And M_ROW_COUNT <= W_MAX_DISP_CNT Or (W_MIN_DISP_CNT = 0 And W_MAX_DISP_CNT = 0) Then
-                    W_ROW = GET_ROW_VALUES(W_COLUMN_COUNT, M_TYPE)
-                    M_DATA_TABLE.Rows.Add(W_ROW)
+                    M_DATA_TABLE.Rows.Add(GET_ROW_VALUES(W_COLUMN_COUNT, M_TYPE))
                 End If
 
                 '指定件数を描いた時点で一旦終了
@@ -615,8 +612,7 @@ Public Class CLS_ODBC
             SET_RESULT_TYPE(W_COLUMN_COUNT)
 
             If M_SELECT_FLG Then
-                Dim W_DATA_ROW() As String = GET_ROW_VALUES(W_COLUMN_COUNT, M_TYPE)
-                W_ROW = W_DATA_ROW
+                W_ROW = GET_ROW_VALUES(W_COLUMN_COUNT, M_TYPE)
                 M_ROW_COUNT += 1
                 Return True
             Else
@@ -643,7 +639,7 @@ Public Class CLS_ODBC
 
             If M_READER.IsDBNull(W_COL_NO) = True Then
             ElseIf W_TYPE(W_COL_NO) = 1 Then
-                W_VALUE(W_COL_NO) = M_READER.GetString(W_COL_NO).ToString
+                W_VALUE(W_COL_NO) = M_READER.GetString(W_COL_NO)
             ElseIf W_TYPE(W_COL_NO) = 2 Then
                 ' Read as Double, so numbers with more significant digits than a Double holds
                 ' (about 15 to 17) come back rounded.
