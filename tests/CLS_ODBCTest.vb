@@ -45,8 +45,8 @@ Public Class CLS_ODBCTest
     End Function
 
     <Fact>
-    Public Sub J1_DB_CONNECT_UserPasswordAndOption()
-        Dim log = NewLog("j1.log")
+    Public Sub DB_CONNECT_UserPasswordAndOption()
+        Dim log = NewLog("db_connect.log")
         Dim db As New CLS_ODBC
         Assert.True(db.DB_CONNECT("clsuser", "clspass", MARIADB, "DATABASE=information_schema", , False, log))
         Assert.Equal("clsuser@localhost", Scalar(db, "SELECT CURRENT_USER()"))
@@ -57,7 +57,7 @@ Public Class CLS_ODBCTest
     End Sub
 
     <Fact>
-    Public Sub J1_DB_CONNECT_OsLoginAndSysdba()
+    Public Sub DB_CONNECT_OsLoginAndSysdba()
         Dim db As New CLS_ODBC
         Assert.True(db.DB_CONNECT(Nothing, Nothing, MARIADB, , , False))
         Assert.Equal("/@localhost", Scalar(db, "SELECT CURRENT_USER()"))
@@ -72,8 +72,8 @@ Public Class CLS_ODBCTest
     End Sub
 
     <Fact>
-    Public Sub J1_DB_CONNECT_Failures()
-        Dim log = NewLog("j1err.log")
+    Public Sub DB_CONNECT_Failures()
+        Dim log = NewLog("db_connect_err.log")
         Assert.False(New CLS_ODBC().DB_CONNECT("clsuser", "wrongpass", MARIADB, , , False, log))
         Assert.False(New CLS_ODBC().DB_CONNECT("clsuser", "clspass", MARIADB, "foo", , False, log))
         Assert.False(New CLS_ODBC().DB_CONNECT("clsuser", "clspass", "dsn\CLSODBC.dsn", , , False, log))
@@ -88,8 +88,8 @@ Public Class CLS_ODBCTest
     End Sub
 
     <Fact>
-    Public Sub J2_DB_CLOSE()
-        Dim log = NewLog("j2.log")
+    Public Sub DB_CLOSE()
+        Dim log = NewLog("db_close.log")
         Dim db = Connect()
         db.DB_CLOSE(log)
         Assert.Equal(ConnectionState.Closed, db.G_CONN.State)
@@ -97,7 +97,7 @@ Public Class CLS_ODBCTest
     End Sub
 
     <Fact>
-    Public Sub J3_GET_VERSION()
+    Public Sub GET_VERSION()
         Dim db = Connect()
         Dim version = db.GET_VERSION()
         Assert.Equal(db.G_CONN.ServerVersion, version(0))
@@ -109,12 +109,12 @@ Public Class CLS_ODBCTest
     End Sub
 
     <Fact>
-    Public Sub J4_GET_CONNECT_STRING()
+    Public Sub GET_CONNECT_STRING()
         Assert.Equal("localhost", Connect().GET_CONNECT_STRING())
     End Sub
 
     <Fact>
-    Public Sub J5_GET_COMPETENCE()
+    Public Sub GET_COMPETENCE()
         Dim dba As New CLS_ODBC
         Assert.True(dba.DB_CONNECT("clsdba", "dbapass", MARIADB, , , False))
         Assert.True(dba.SET_BEGINTRAN())
@@ -123,43 +123,43 @@ Public Class CLS_ODBCTest
     End Sub
 
     <Fact>
-    Public Sub J6_GET_DATASET()
+    Public Sub GET_DATASET()
         Dim db = Connect()
-        NewTable(db, "j6", "id INTEGER")
+        NewTable(db, "get_dataset", "id INTEGER")
         Assert.True(db.SET_BEGINTRAN())
-        Exec(db, "INSERT INTO j6 VALUES (7)")
-        Assert.Equal("7", Scalar(db, "SELECT id FROM j6"))
+        Exec(db, "INSERT INTO get_dataset VALUES (7)")
+        Assert.Equal("7", Scalar(db, "SELECT id FROM get_dataset"))
         Assert.True(db.EXEC_ROLLBACK())
         Dim ds As New DataSet
-        Assert.False(db.GET_DATASET("SELECT FROM j6", ds, , False))
+        Assert.False(db.GET_DATASET("SELECT FROM get_dataset", ds, , False))
         Assert.Null(ds)
     End Sub
 
     <Fact>
-    Public Sub J7_FETCH_TO_DATASET()
+    Public Sub FETCH_TO_DATASET()
         Dim db = Connect()
-        NewTable(db, "j7", "id INTEGER")
+        NewTable(db, "fetch_to_dataset", "id INTEGER")
         Assert.True(db.SET_BEGINTRAN())
-        Exec(db, "INSERT INTO j7 VALUES (1), (2), (3), (4), (5)")
-        Assert.True(db.GET_DATA_ADAPTER("SELECT id FROM j7 ORDER BY id"))
+        Exec(db, "INSERT INTO fetch_to_dataset VALUES (1), (2), (3), (4), (5)")
+        Assert.True(db.GET_DATA_ADAPTER("SELECT id FROM fetch_to_dataset ORDER BY id"))
         Dim ds As New DataSet, rowCnt As Int32 = 0, selectFlg As Boolean = True, readCnt As Int32
         Dim pages As New List(Of Int32)
         Do While selectFlg
-            Assert.True(db.FETCH_TO_DATASET(ds, rowCnt, 2, "j7", selectFlg, readCnt))
+            Assert.True(db.FETCH_TO_DATASET(ds, rowCnt, 2, "fetch_to_dataset", selectFlg, readCnt))
             pages.Add(readCnt)
         Loop
         Assert.Equal({2, 2, 1}, pages)
-        Assert.Equal({1, 2, 3, 4, 5}, ds.Tables("j7").Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))))
+        Assert.Equal({1, 2, 3, 4, 5}, ds.Tables("fetch_to_dataset").Rows.Cast(Of DataRow).Select(Function(r) CInt(r(0))))
     End Sub
 
     <Fact>
-    Public Sub J8_FETCH_TO_DATATABLE()
+    Public Sub FETCH_TO_DATATABLE()
         Dim db = Connect()
-        NewTable(db, "j8", "c CHAR(3), n DECIMAL(10,2), d DOUBLE, dt DATE, ts TIMESTAMP NULL, b BLOB, v VARCHAR(5)")
-        Exec(db, "INSERT INTO j8 VALUES ('cd', 3, 0.5, '2024-11-12', '2024-11-12 13:14:15', 'y', 'w'), " & _
+        NewTable(db, "fetch_to_datatable", "c CHAR(3), n DECIMAL(10,2), d DOUBLE, dt DATE, ts TIMESTAMP NULL, b BLOB, v VARCHAR(5)")
+        Exec(db, "INSERT INTO fetch_to_datatable VALUES ('cd', 3, 0.5, '2024-11-12', '2024-11-12 13:14:15', 'y', 'w'), " & _
                  "('ab', 12.50, 1.25, '2024-01-02', '2024-03-04 05:06:07', 'x', 'v'), " & _
                  "(NULL, NULL, NULL, NULL, NULL, NULL, NULL)")
-        Assert.True(db.SET_ODBCDATAREADER("SELECT j8.*, c FROM j8 ORDER BY c DESC", , False))
+        Assert.True(db.SET_ODBCDATAREADER("SELECT fetch_to_datatable.*, c FROM fetch_to_datatable ORDER BY c DESC", , False))
         Dim dt As New DataTable, colCnt As Int64, rowCnt As Int64, selectFlg As Boolean
         db.INIT_DATA_TABLE(dt, colCnt, rowCnt, False)
         Assert.Equal({"c", "n", "d", "dt", "ts", "b", "v", "c(1)"}, dt.Columns.Cast(Of DataColumn).Select(Function(c) c.ColumnName))
@@ -177,11 +177,11 @@ Public Class CLS_ODBCTest
     End Sub
 
     <Fact>
-    Public Sub J9_FETCH_TO_STRING()
+    Public Sub FETCH_TO_STRING()
         Dim db = Connect()
-        NewTable(db, "j9", "c CHAR(3), n DECIMAL(10,2)")
-        Exec(db, "INSERT INTO j9 VALUES ('ab', 1.5), (NULL, NULL)")
-        Assert.True(db.SET_ODBCDATAREADER("SELECT c, n FROM j9 ORDER BY c DESC", , False))
+        NewTable(db, "fetch_to_string", "c CHAR(3), n DECIMAL(10,2)")
+        Exec(db, "INSERT INTO fetch_to_string VALUES ('ab', 1.5), (NULL, NULL)")
+        Assert.True(db.SET_ODBCDATAREADER("SELECT c, n FROM fetch_to_string ORDER BY c DESC", , False))
         Dim row() As String = Nothing, rowCnt As Int64, selectFlg As Boolean, colCnt As Int64
         Assert.True(db.FETCH_TO_STRING(row, rowCnt, selectFlg, colCnt))
         Assert.Equal({"ab", (1.5).ToString}, row)
@@ -193,25 +193,25 @@ Public Class CLS_ODBCTest
     End Sub
 
     <Fact>
-    Public Sub J10_EXEC_NONQUERY()
+    Public Sub EXEC_NONQUERY()
         Dim db = Connect()
         Dim count As Int64
-        NewTable(db, "j10", "id INTEGER")
-        Assert.True(db.EXEC_NONQUERY("INSERT INTO j10 VALUES (1), (2)", count, , False))
+        NewTable(db, "exec_nonquery", "id INTEGER")
+        Assert.True(db.EXEC_NONQUERY("INSERT INTO exec_nonquery VALUES (1), (2)", count, , False))
         Assert.Equal(2, count)
-        Assert.False(db.EXEC_NONQUERY("INSERT INTO j10_none VALUES (1)", count, , False))
+        Assert.False(db.EXEC_NONQUERY("INSERT INTO exec_nonquery_none VALUES (1)", count, , False))
         Assert.Equal(-1, count)
     End Sub
 
     <Fact>
-    Public Sub J11_SET_BIND_VARIABLE()
+    Public Sub SET_BIND_VARIABLE()
         Dim db = Connect()
-        NewTable(db, "j11", "id INTEGER, name CHAR(5), d DATE")
-        Exec(db, "INSERT INTO j11 VALUES (1, 'a', '2024-01-02'), (2, 'b', '2024-05-06'), (2, 'c', '2024-05-07')")
+        NewTable(db, "bind_variable", "id INTEGER, name CHAR(5), d DATE")
+        Exec(db, "INSERT INTO bind_variable VALUES (1, 'a', '2024-01-02'), (2, 'b', '2024-05-06'), (2, 'c', '2024-05-07')")
         Assert.True(db.SET_BIND_VARIABLE({Bind("id", 2, 2), Bind("name", 1, "b"), Bind("d", 3, New DateTime(2024, 5, 6))}))
         ' An unknown type code is refused, and the binding before it stays.
         Assert.False(db.SET_BIND_VARIABLE({Bind("id", 99, 1)}))
-        Assert.True(db.SET_ODBCDATAREADER("SELECT name FROM j11 WHERE id = ? AND name = ? AND d = ?", , False))
+        Assert.True(db.SET_ODBCDATAREADER("SELECT name FROM bind_variable WHERE id = ? AND name = ? AND d = ?", , False))
         Dim row() As String = Nothing
         Assert.True(db.FETCH_TO_STRING(row, 0, False, 0))
         Assert.Equal({"b"}, row)
@@ -219,10 +219,10 @@ Public Class CLS_ODBCTest
     End Sub
 
     <Fact>
-    Public Sub J12_EXEC_PROCEDURE()
+    Public Sub EXEC_PROCEDURE()
         Dim db = Connect("CLSODBC_PG")
-        Exec(db, "DROP FUNCTION IF EXISTS j12")
-        Exec(db, "CREATE FUNCTION j12(a bigint, OUT b bigint, INOUT c varchar, OUT d varchar) AS " & _
+        Exec(db, "DROP FUNCTION IF EXISTS exec_procedure")
+        Exec(db, "CREATE FUNCTION exec_procedure(a bigint, OUT b bigint, INOUT c varchar, OUT d varchar) AS " & _
                  "$$ BEGIN b := a * 2; d := c; c := c || '!'; END $$ LANGUAGE plpgsql")
         Dim inOut = Bind("c", 1, "hey", ParameterDirection.InputOutput), out = Bind("d", 1, Nothing, ParameterDirection.Output)
         inOut.GET_SIZE = 20
@@ -230,38 +230,38 @@ Public Class CLS_ODBCTest
         Dim binds = {Bind("a", 2, 21), Bind("b", 2, Nothing, ParameterDirection.Output), inOut, out}
         Assert.True(db.SET_BIND_VARIABLE(binds))
         Dim outs(3) As String
-        Assert.True(db.EXEC_PROCEDURE("{call j12(?,?,?,?)}", outs))
+        Assert.True(db.EXEC_PROCEDURE("{call exec_procedure(?,?,?,?)}", outs))
         Assert.Equal({"21", "42", "hey!", "hey"}, outs)
         ' Inside a transaction.
         Assert.True(db.SET_BEGINTRAN())
         Assert.True(db.SET_BIND_VARIABLE(binds))
-        Assert.True(db.EXEC_PROCEDURE("{call j12(?,?,?,?)}", outs))
+        Assert.True(db.EXEC_PROCEDURE("{call exec_procedure(?,?,?,?)}", outs))
         Assert.True(db.EXEC_COMMIT())
     End Sub
 
     <Fact>
-    Public Sub J13_Transactions()
+    Public Sub Transactions()
         Dim db = Connect()
-        NewTable(db, "j13", "id INTEGER")
+        NewTable(db, "transactions", "id INTEGER")
         Assert.True(db.SET_BEGINTRAN())
-        Exec(db, "INSERT INTO j13 VALUES (1)")
-        Assert.True(db.SET_ODBCDATAREADER("SELECT id FROM j13", , False))
+        Exec(db, "INSERT INTO transactions VALUES (1)")
+        Assert.True(db.SET_ODBCDATAREADER("SELECT id FROM transactions", , False))
         Assert.True(db.EXEC_COMMIT())
         Assert.True(db.SET_BEGINTRAN())
-        Exec(db, "INSERT INTO j13 VALUES (2)")
+        Exec(db, "INSERT INTO transactions VALUES (2)")
         Assert.True(db.EXEC_ROLLBACK())
         ' A second SET_BEGINTRAN rolls back the pending transaction.
         Assert.True(db.SET_BEGINTRAN())
-        Exec(db, "INSERT INTO j13 VALUES (3)")
+        Exec(db, "INSERT INTO transactions VALUES (3)")
         Assert.True(db.SET_BEGINTRAN())
-        Exec(db, "INSERT INTO j13 VALUES (4)")
+        Exec(db, "INSERT INTO transactions VALUES (4)")
         Assert.True(db.EXEC_COMMIT())
-        Assert.Equal("1,4", Scalar(Connect(), "SELECT GROUP_CONCAT(id ORDER BY id) FROM j13"))
+        Assert.Equal("1,4", Scalar(Connect(), "SELECT GROUP_CONCAT(id ORDER BY id) FROM transactions"))
     End Sub
 
     <Fact>
-    Public Sub J14_Log()
-        Dim log = NewLog("j14.log")
+    Public Sub WriteApLog()
+        Dim log = NewLog("log_lines.log")
         Dim db = Connect()
         db.EXEC_NONQUERY("SELECT 1", 0, , False, , log)
         db.EXEC_NONQUERY("SELECT FROM", 0, , False, , log)
