@@ -11,9 +11,10 @@ export DEBIAN_FRONTEND=noninteractive
 PKGS="mono-devel xvfb xauth unixodbc odbc-mariadb mariadb-server odbc-postgresql postgresql"
 dpkg -s $PKGS >/dev/null 2>&1 || { apt-get update; apt-get install -y --no-install-recommends $PKGS; }
 
-# MariaDB
+# MariaDB. A server that was killed may still be exiting: its pid file would stop mysqld_safe, so it
+# goes, and the new server waits for the old one's locks.
 if ! mariadb -e 'SELECT 1' >/dev/null 2>&1; then
-    mkdir -p /run/mysqld && chown mysql:mysql /run/mysqld
+    mkdir -p /run/mysqld && chown mysql:mysql /run/mysqld && rm -f /run/mysqld/mysqld.pid
     setsid mysqld_safe >/dev/null 2>&1 < /dev/null &
     for i in $(seq 60); do mariadb -e 'SELECT 1' >/dev/null 2>&1 && break; sleep 1; done
 fi
@@ -41,8 +42,11 @@ CREATE OR REPLACE VIEW DBA_TABLES AS
     FROM information_schema.TABLES WHERE ORA_DICTIONARY() = 1;
 SQL
 
-# PostgreSQL
-pg_ctlcluster 15 main status >/dev/null 2>&1 || pg_ctlcluster 15 main start
+# PostgreSQL. A server that was killed may still be exiting, and then the cluster won't start yet.
+for i in $(seq 60); do
+    runuser -u postgres -- psql -qc 'SELECT 1' >/dev/null 2>&1 && break
+    pg_ctlcluster 15 main start || sleep 1
+done
 runuser -u postgres -- psql -q <<'SQL'
 DO $$BEGIN
 IF NOT EXISTS (SELECT FROM pg_roles WHERE rolname = 'clsuser') THEN CREATE ROLE clsuser LOGIN PASSWORD 'clspass'; END IF;
